@@ -5,6 +5,8 @@ Namespace DomainModel
     Partial Public MustInherit Class DomainEntity(Of T)
         Implements IPersistent(Of T), IEquatable(Of T)
 #Region "Identity"
+        <DataMember> Public Property UniqueID As T
+
         ''' <summary>
         ''' Integer IDs of any width mark an unsaved entity with -1. Other ID types fall back to
         ''' comparing against Nothing.
