@@ -36,7 +36,7 @@ Public Class Session
     Private Const DoneToken As Byte = &HFD, DoneProcToken As Byte = &HFE, DoneInProcToken As Byte = &HFF
     ' SQL_Latin1_General_CP1_CI_AS: code page 1252 for varchar parameters.
     Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
-    Private Shared ReadOnly Latin1 As Encoding = Encoding.Latin1
+    Private Shared ReadOnly CodePage1252 As Encoding = CodePagesEncodingProvider.Instance.GetEncoding(1252)
 
     Private ReadOnly client As TcpClient
     Private ReadOnly pg As NpgsqlConnection
@@ -366,7 +366,7 @@ Public Class Session
                     bytes = r.ReadBytes(length)
                 End If
                 If type = &HE7 OrElse type = &HEF Then Return Encoding.Unicode.GetString(bytes)
-                If type = &HA7 OrElse type = &HAF Then Return Latin1.GetString(bytes)
+                If type = &HA7 OrElse type = &HAF Then Return CodePage1252.GetString(bytes)
                 Return bytes
         End Select
 
