@@ -18,12 +18,8 @@ End Class
 
 Public Class Size
     Inherits Enumeration
-    Public Shared ReadOnly Small As New Size(1, "Small")
 
-    Public Sub New()
-    End Sub
-
-    Private Sub New(value As Integer, displayName As String)
+    Public Sub New(value As Integer, displayName As String)
         MyBase.New(value, displayName)
     End Sub
 End Class
@@ -67,7 +63,7 @@ Public Class DomainModelTests
     Public Sub EnumerationEqualityNeedsTheSameTypeAndOrderingIsByText()
         Assert.True(Color.Red = Enumeration.FromValue(Of Color)(1))
         Assert.True(Color.Red <> Color.Blue)
-        Assert.False(Color.Red.Equals(Size.Small))
+        Assert.False(Color.Red.Equals(New Size(1, "Small")))
         Assert.True(Color.Green.CompareTo(Color.Blue) < 0)
     End Sub
 
