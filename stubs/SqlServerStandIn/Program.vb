@@ -66,8 +66,6 @@ Public Class Session
                         Respond(DoneToken, Sub() SqlBatch(data))
                     Case &H3 ' RPC request
                         Respond(DoneProcToken, Sub() Rpc(data))
-                    Case &H6 ' attention: acknowledged, nothing is running
-                        Done(DoneToken, &H20, 0)
                 End Select
                 Send(stream, reply.ToArray())
             Loop
