@@ -234,9 +234,7 @@ Public Class Session
             w.Write(CUShort(outputs.IndexOf(output)))
             BVarChar(w, column.Name)
             w.Write(CByte(1)) ' output parameter
-            w.Write(0) ' user type
-            w.Write(CUShort(1)) ' nullable
-            column.WriteTypeInfo(w)
+            column.WriteMetadata(w)
             column.WriteValue(w, value)
         Next
         Done(DoneProcToken, If(affected >= 0, DoneCount, 0), affected)
@@ -284,9 +282,7 @@ Public Class Session
         w.Write(CByte(&H81)) ' COLMETADATA
         w.Write(CUShort(columns.Count))
         For Each column In columns
-            w.Write(0) ' user type
-            w.Write(CUShort(1)) ' nullable
-            column.WriteTypeInfo(w)
+            column.WriteMetadata(w)
             BVarChar(w, column.Name)
         Next
         For Each row In rows
@@ -441,7 +437,12 @@ Public Class Session
             End If
         End Sub
 
-        Public Sub WriteTypeInfo(t As BinaryWriter)
+        ''' <summary>
+        ''' User type, flags (nullable) and TYPE_INFO, as a column and a return value both begin.
+        ''' </summary>
+        Public Sub WriteMetadata(t As BinaryWriter)
+            t.Write(0)
+            t.Write(CUShort(1))
             t.Write(code)
             Select Case code
                 Case &H68, &H26, &H6D, &H24
