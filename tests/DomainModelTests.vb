@@ -65,6 +65,9 @@ Public Class DomainModelTests
         Assert.True(Color.Red <> Color.Blue)
         Assert.False(Color.Red.Equals(New Size(1, "Small")))
         Assert.True(Color.Green.CompareTo(Color.Blue) < 0)
+        Dim unset As Color = Nothing
+        Assert.False(unset = Color.Red)
+        Assert.True(unset <> Color.Red)
     End Sub
 
     <Fact>
@@ -73,6 +76,7 @@ Public Class DomainModelTests
         Dim same As New Customer With {.UniqueID = 7}
         Assert.False(saved.IsTransient())
         Assert.True(saved.Equals(same))
+        Assert.True(saved.Equals(7))
         Assert.True(saved = same)
         Assert.Equal(saved.GetHashCode(), same.GetHashCode())
         Assert.True(saved <> New Customer With {.UniqueID = 8})

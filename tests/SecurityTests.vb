@@ -18,9 +18,10 @@ Public Class SecurityTests
     End Sub
 
     <Fact>
-    Public Sub RandomInt64IsNonNegativeAndRejectsAStartAfterTheEnd()
+    Public Sub RandomInt64StaysInItsRangeAndRejectsAStartAfterTheEnd()
         For i As Integer = 1 To 100
             Assert.True(Encryption.RandomInt64() >= 0)
+            Assert.InRange(Encryption.RandomInt64(5, 7), 5L, 7L)
         Next
         Assert.Throws(Of Exception)(Function() Encryption.RandomInt64(10, 5))
     End Sub

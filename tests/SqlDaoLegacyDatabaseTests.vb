@@ -53,6 +53,10 @@ Public Class SqlDaoLegacyDatabaseTests
         Assert.Equal("Ann", dao.GetSingleString(Query("SELECT name FROM people WHERE id = 1")))
         ' The NULL name of row 2 is skipped.
         Assert.Equal({"Ann"}, dao.GetStringList(Query("SELECT name FROM people ORDER BY id")))
+        Using reader As SqlDataReader = dao.GetReader(Query("SELECT name FROM people WHERE id = 1"))
+            Assert.True(reader.Read())
+            Assert.Equal("Ann", reader.GetString(0))
+        End Using
     End Sub
 
     <Fact>

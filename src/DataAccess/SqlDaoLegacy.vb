@@ -4,7 +4,8 @@ Imports BELNOVIK.DataAccess.Mappers
 Namespace DataAccess
 	''' <summary>
 	''' Wraps one SqlConnection that every command from this class shares. Every Execute/Get method
-	''' closes it when it returns, so the caller cannot keep it open across calls.
+	''' closes it when it returns (GetReader when its reader is closed), so the caller cannot keep
+	''' it open across calls.
 	''' </summary>
 	Public Class SqlDaoLegacy
 
@@ -243,7 +244,7 @@ Namespace DataAccess
         Public Function CreateParameter(ByVal name As String, ByVal value As Int16?) As SqlParameter
             Dim input As SqlParameter
             If Not value.HasValue Then
-                Return CreateNullParameter(name, SqlDbType.Int)
+                Return CreateNullParameter(name, SqlDbType.SmallInt)
             Else
                 input = CreateInputParameter(name, SqlDbType.SmallInt)
                 input.Value = value.Value
@@ -332,17 +333,16 @@ Namespace DataAccess
             End Try
         End Function
 
-        <Obsolete("Doesn't function.  Remove immediately")> _
+        <Obsolete("Remove immediately")> _
         Public Function GetReader(ByVal command As SqlCommand) As SqlDataReader
             Try
                 If command.Connection.State <> ConnectionState.Open Then
                     command.Connection.Open()
                 End If
-                Return command.ExecuteReader()
+                Return command.ExecuteReader(CommandBehavior.CloseConnection)
             Catch ex As Exception
-                Throw New System.Exception("Error executing query", ex)
-            Finally
                 command.Connection.Close()
+                Throw New System.Exception("Error executing query", ex)
             End Try
         End Function
 

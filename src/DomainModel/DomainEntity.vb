@@ -29,7 +29,8 @@ Namespace DomainModel
 
 #Region "IEquatable(Of T) Implementation"
         Public Overloads Function Equals(other As T) As Boolean Implements IEquatable(Of T).Equals
-            Return MyBase.Equals(other)
+            ' Compares with an ID; an unsaved entity equals no ID, as in Equals(Object).
+            Return Not Me.IsTransient() AndAlso Me.UniqueID.Equals(other)
         End Function
 #End Region
 

@@ -83,11 +83,11 @@ Namespace DomainModel
 
 #Region "Operators"
         Public Shared Operator =(obj As Enumeration, obj2 As Enumeration) As Boolean
-            Return obj.Equals(obj2)
+            Return [Object].Equals(obj, obj2)
         End Operator
 
         Public Shared Operator <>(obj As Enumeration, obj2 As Enumeration) As Boolean
-            Return Not obj.Equals(obj2)
+            Return Not [Object].Equals(obj, obj2)
         End Operator
 #End Region
 

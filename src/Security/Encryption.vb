@@ -27,11 +27,12 @@ Public Class Encryption
 
         ' Generate a cryptographic random number.
 
-        Dim rng As RNGCryptoServiceProvider = New RNGCryptoServiceProvider
         ' size is a byte count, and the Base64 length is 4*ceil(size/3). Example: 16 bytes gives
         ' 24 characters, and 0 gives an empty string.
         Dim buff() As Byte = New Byte(size - 1) {}
-        rng.GetBytes(buff)
+        Using rng As RNGCryptoServiceProvider = New RNGCryptoServiceProvider
+            rng.GetBytes(buff)
+        End Using
         ' Return a Base64 string representation of the random number.
         Return Convert.ToBase64String(buff)
     End Function
@@ -53,7 +54,9 @@ Public Class Encryption
         Dim a As Integer = BitConverter.ToInt32(randomBytes, 0) And Integer.MaxValue
         Dim b As Integer = BitConverter.ToInt32(randomBytes, 4) And Integer.MaxValue
         RandomNumber = (Convert.ToInt64(a) << 32) + Convert.ToInt64(b)
-        Return RandomNumber
+        ' Decimal keeps endIndex - startIndex + 1 from overflowing; the result lies from startIndex
+        ' to endIndex.
+        Return startIndex + CLng(RandomNumber Mod (CDec(endIndex) - startIndex + 1))
     End Function
 
 End Class
