@@ -8,7 +8,7 @@ Namespace DomainModel
         ''' </summary>
         Public Function GetAttributeFrom(Of T As Attribute)(instance As Object, propertyName As String) As T
             Dim attrType As Type = GetType(T)
-            Dim prop As PropertyInfo = instance.[GetType]().GetProperty(propertyName)
+            Dim prop As PropertyInfo = instance.GetType().GetProperty(propertyName)
             If prop.GetCustomAttributes(attrType, False).Count > 0 Then
                 Return CType(prop.GetCustomAttributes(attrType, False).First(), T)
             End If

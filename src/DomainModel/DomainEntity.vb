@@ -16,7 +16,7 @@ Namespace DomainModel
             If Me.UniqueID Is Nothing Then
                 Return True
             End If
-            Dim typeOfUniqueIDProperty As Type = Me.UniqueID.[GetType]()
+            Dim typeOfUniqueIDProperty As Type = Me.UniqueID.GetType()
             If typeOfUniqueIDProperty Is GetType(Int32) Or typeOfUniqueIDProperty Is GetType(Int16) Or typeOfUniqueIDProperty Is GetType(Int64) Then
                 result = (CLng(CObj(Me.UniqueID)) = -1)
             Else
@@ -69,8 +69,8 @@ Namespace DomainModel
         Public Shared Operator =(left As DomainEntity(Of T), right As DomainEntity(Of T)) As Boolean
             ' Handles a Nothing left side so that Nothing = Nothing is True without calling
             ' Equals.
-            If [Object].Equals(left, Nothing) Then
-                Return ([Object].Equals(right, Nothing))
+            If Object.Equals(left, Nothing) Then
+                Return (Object.Equals(right, Nothing))
             Else
                 Return left.Equals(right)
             End If

@@ -63,7 +63,7 @@ Namespace DomainModel
 
             ' The runtime types must match exactly, so members of different subclasses with the
             ' same number are unequal.
-            Dim typeMatches As Boolean = Me.[GetType]().Equals(obj.[GetType]())
+            Dim typeMatches As Boolean = Me.GetType().Equals(obj.GetType())
             Dim valueMatches As Boolean = Me.Value.Equals(otherValue.Value)
 
             Return typeMatches And valueMatches
@@ -83,11 +83,11 @@ Namespace DomainModel
 
 #Region "Operators"
         Public Shared Operator =(obj As Enumeration, obj2 As Enumeration) As Boolean
-            Return [Object].Equals(obj, obj2)
+            Return Object.Equals(obj, obj2)
         End Operator
 
         Public Shared Operator <>(obj As Enumeration, obj2 As Enumeration) As Boolean
-            Return Not [Object].Equals(obj, obj2)
+            Return Not Object.Equals(obj, obj2)
         End Operator
 #End Region
 
@@ -102,7 +102,7 @@ Namespace DomainModel
         End Function
 
         Public Shared Function FromDisplayName(Of T As {New, Enumeration})(displayName As String) As T
-            Return parse(Of T, [String])(displayName, "display name", Function(item) item.DisplayName = displayName)
+            Return parse(Of T, String)(displayName, "display name", Function(item) item.DisplayName = displayName)
         End Function
 
         Private Shared Function parse(Of T As {New, Enumeration}, K)(value As K, description As String, predicate As Func(Of T, Boolean)) As T
@@ -123,7 +123,7 @@ Namespace DomainModel
         ''' by the TryCast. The result is reflected again on every enumeration.
         ''' </summary>
         Public Shared Iterator Function GetAll(Of T As {New, Enumeration})() As IEnumerable(Of T)
-            Dim fields = GetType(T).GetFields(BindingFlags.[Public] Or BindingFlags.[Static] Or BindingFlags.DeclaredOnly)
+            Dim fields = GetType(T).GetFields(BindingFlags.Public Or BindingFlags.Static Or BindingFlags.DeclaredOnly)
 
             For Each info In fields
                 ' GetValue ignores the instance for static fields; it exists only to satisfy the
@@ -142,7 +142,7 @@ Namespace DomainModel
         ''' ones that are not Enumeration values. The type needs a parameterless constructor.
         ''' </summary>
         Public Shared Iterator Function GetAll(type As Type) As IEnumerable
-            Dim fields = type.GetFields(BindingFlags.[Public] Or BindingFlags.[Static] Or BindingFlags.DeclaredOnly)
+            Dim fields = type.GetFields(BindingFlags.Public Or BindingFlags.Static Or BindingFlags.DeclaredOnly)
 
             For Each info In fields
                 Dim instance As Object = Activator.CreateInstance(type)
