@@ -174,7 +174,7 @@ Namespace DataAccess
         Public Function CreateParameter(ByVal name As String, ByVal value As Decimal) As SqlParameter
             Dim input As SqlParameter
             input = CreateInputParameter(name, SqlDbType.Decimal)
-            input.Value = Convert.ToDecimal(value)
+            input.Value = value
 
             Return input
         End Function
@@ -283,7 +283,7 @@ Namespace DataAccess
                 Return CreateNullParameter(name, SqlDbType.Decimal)
             Else
                 input = CreateInputParameter(name, SqlDbType.Decimal)
-                input.Value = Convert.ToDecimal(value.Value)
+                input.Value = value.Value
             End If
 
             Return input

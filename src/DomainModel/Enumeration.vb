@@ -57,7 +57,7 @@ Namespace DomainModel
         Public Overrides Function Equals(obj As Object) As Boolean
             Dim otherValue As Enumeration = TryCast(obj, Enumeration)
 
-            If CObj(otherValue) Is Nothing Then
+            If otherValue Is Nothing Then
                 Return False
             End If
 

@@ -47,7 +47,7 @@ Public MustInherit Class ImageUtilities
             newHeight = longSideSize
         End If
 
-        Return BitmapFrame.Create(image).Resize(CInt(newWidth), CInt(newHeight))
+        Return BitmapFrame.Create(image).Resize(newWidth, newHeight)
 
     End Function
 
@@ -64,29 +64,29 @@ Public MustInherit Class ImageUtilities
         Dim resize_image As BitmapFrame
 
         ' The target is 4:3 landscape. Example: longSideSize 800 gives 800x600.
-        If (CType(image.PixelHeight / image.PixelWidth, Double) = 0.75) Then
+        If (image.PixelHeight / image.PixelWidth = 0.75) Then
             ' If resize ratio of original is the same as new ratio no need to crop
             resize_image = image.Resize(newWidth, newHeight)
 
 
-        ElseIf (CType(image.PixelHeight / image.PixelWidth, Double) > 0.75) Then
+        ElseIf (image.PixelHeight / image.PixelWidth > 0.75) Then
 
             ' A taller image keeps its full width and is cropped from the top to width*0.75.
             ' Example: 1000x1000 is cropped to 1000x750.
             resize_image = image.Resize(newWidth, newHeight, New Int32Rect(0, 0, image.PixelWidth, CType(image.PixelWidth * 0.75, Integer)))
 
-        ElseIf (CType(image.PixelHeight / image.PixelWidth, Double) < 0.75) Then
+        ElseIf (image.PixelHeight / image.PixelWidth < 0.75) Then
             ' A wider image is cropped to height/0.75 and centred horizontally. Example: 1600x900
             ' gives cropWidth 1200 at x 200.
             Dim cropWidth As Integer = CType(image.PixelHeight / 0.75, Integer)
 
-            resize_image = image.Resize(newWidth, newHeight, New Int32Rect(CType((image.PixelWidth - cropWidth) / 2, Integer), 0, CInt(cropWidth), CInt(image.PixelHeight)))
+            resize_image = image.Resize(newWidth, newHeight, New Int32Rect(CType((image.PixelWidth - cropWidth) / 2, Integer), 0, cropWidth, image.PixelHeight))
 
         Else
             ' Original code for old Frame picture size 7.5 x 5.5
             Dim x As Integer = CType(image.PixelWidth * 0.0375, Integer)
             Dim y As Integer = CType(image.PixelHeight * 0.1333, Integer)
-            Dim width As Integer = CType(image.PixelWidth - (2 * x), Integer)
+            Dim width As Integer = image.PixelWidth - (2 * x)
             Dim height As Integer = CType(width * 0.75, Integer)
 
             resize_image = BitmapFrame.Create(image).Resize(newWidth, newHeight, New Int32Rect(x, y, width, height))
