@@ -489,7 +489,6 @@ Namespace DataAccess
         Public Function GetList(Of T As Class)(ByVal command As SqlCommand, ByVal factory As IDataMapperFactory) As List(Of T)
             Dim result As New List(Of T)
 
-            Dim item As T
             Try
                 If command.Connection.State <> ConnectionState.Open Then
                     command.Connection.Open()
@@ -500,9 +499,7 @@ Namespace DataAccess
                     ' them out once per result set.
                     Dim mapper As IDataMapper = factory.GetMapper(GetType(T))
                     While reader.Read()
-                        item = Nothing
-                        item = CType(mapper.Map(reader), T)
-                        result.Add(item)
+                        result.Add(CType(mapper.Map(reader), T))
                     End While
                     reader.Close()
                 End If

@@ -146,9 +146,7 @@ Namespace DomainModel
 
             For Each info In fields
                 Dim instance As Object = Activator.CreateInstance(type)
-                Dim locatedValue = info.GetValue(instance)
-
-                Yield locatedValue
+                Yield info.GetValue(instance)
             Next
         End Function
 #End Region
