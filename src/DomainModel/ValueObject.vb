@@ -80,19 +80,19 @@ Public MustInherit Class ValueObject(Of T As ValueObject(Of T))
     End Operator
 
     Private Function CheckValue(p As PropertyInfo, other As T) As Boolean
-        Dim valueForThisPropertyType = p.GetValue(Me, Nothing)
+        Dim valueForThisProperty = p.GetValue(Me, Nothing)
         Dim valueForOtherProperty = p.GetValue(other, Nothing)
 
         ' A null on either side makes the property unequal, so two objects that share a null
         ' property are not equal.
-        If ((valueForThisPropertyType Is Nothing) Or (valueForOtherProperty Is Nothing)) Then Return False
+        If ((valueForThisProperty Is Nothing) Or (valueForOtherProperty Is Nothing)) Then Return False
 
-        If (GetType(T).IsAssignableFrom(valueForThisPropertyType.GetType())) Then
+        If (GetType(T).IsAssignableFrom(valueForThisProperty.GetType())) Then
             'If property is derived from ValueObject, use ReferenceEquals() to avoid infinite looping
-            Return ReferenceEquals(valueForThisPropertyType, valueForOtherProperty)
+            Return ReferenceEquals(valueForThisProperty, valueForOtherProperty)
         Else
             'Property is not derived from ValueObject, Call .Equals() for property
-            Return valueForThisPropertyType.Equals(valueForOtherProperty)
+            Return valueForThisProperty.Equals(valueForOtherProperty)
         End If
     End Function
 End Class
